@@ -78,10 +78,8 @@ Public Class Server
          TK_DONEINPROC As Byte = &HFF, TK_ERROR As Byte = &HAA, TK_LOGINACK As Byte = &HAD, TK_ENVCHANGE As Byte = &HE3,
          TK_RETURNSTATUS As Byte = &H79, TK_RETURNVALUE As Byte = &HAC
       Private Const DONE_MORE = &H1, DONE_ERROR = &H2, DONE_COUNT = &H10, DONE_ATTN = &H20, CMD_SELECT = &HC1
-      Private Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, DATETIMN As Byte = &H6F, MONEYN As Byte = &H6E,
-         DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C, DATEN As Byte = &H28, DATETIME2N As Byte = &H2A, NULLTYPE As Byte = &H1F,
-         NVARCHAR As Byte = &HE7, NCHAR As Byte = &HEF, BIGVARCHAR As Byte = &HA7, BIGCHAR As Byte = &HAF,
-         BIGVARBINARY As Byte = &HA5, BIGBINARY As Byte = &HAD
+      Private Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, DATETIMN As Byte = &H6F, NULLTYPE As Byte = &H1F,
+         NVARCHAR As Byte = &HE7, BIGVARBINARY As Byte = &HA5, BIGBINARY As Byte = &HAD
       ''' <summary>SQL_Latin1_General_CP1_CI_AS.</summary>
       Private Shared ReadOnly Collazione As Byte() = {&H9, &H4, &HD0, &H0, &H34}
       Private Shared ReadOnly Base1900 As New DateTime(1900, 1, 1)
@@ -226,7 +224,7 @@ Public Class Server
          p.Output = (r.ReadByte() And 1) = 1
          Dim tipo = r.ReadByte()
          Select Case tipo
-            Case INTN, BITN, FLTN, DATETIMN, MONEYN
+            Case INTN, BITN, DATETIMN
                Dim max = r.ReadByte(), n = r.ReadByte()
                Select Case tipo
                   Case INTN
@@ -235,42 +233,16 @@ Public Class Server
                   Case BITN
                      p.Tipo = TipoSql.Bit
                      If n > 0 Then p.Valore = r.ReadByte() <> 0
-                  Case FLTN
-                     p.Tipo = TipoSql.Float
-                     If n > 0 Then p.Valore = If(n = 4, CDbl(r.ReadSingle()), r.ReadDouble())
-                  Case DATETIMN
-                     p.Tipo = TipoSql.DateTime
-                     If n = 4 Then p.Valore = Base1900.AddDays(r.ReadUInt16()).AddMinutes(r.ReadUInt16())
-                     If n = 8 Then p.Valore = Base1900.AddDays(r.ReadInt32()).AddMilliseconds(Math.Round(r.ReadInt32() / 0.3))
                   Case Else
-                     p.Tipo = TipoSql.Float
-                     If n = 4 Then p.Valore = r.ReadInt32() / 10000D
-                     If n = 8 Then p.Valore = ((CLng(r.ReadInt32()) << 32) Or r.ReadUInt32()) / 10000D
+                     p.Tipo = TipoSql.DateTime
+                     If n > 0 Then p.Valore = Base1900.AddDays(r.ReadInt32()).AddMilliseconds(Math.Round(r.ReadInt32() / 0.3))
                End Select
-            Case DECIMALN, NUMERICN
-               r.ReadBytes(2)   ' lunghezza massima, precisione
-               Dim scala = r.ReadByte(), n = r.ReadByte()
-               p.Tipo = TipoSql.Float
-               If n > 0 Then
-                  Dim segno = r.ReadByte(), m(15) As Byte
-                  r.Read(m, 0, n - 1)
-                  p.Valore = New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), segno = 0, scala)
-               End If
-            Case DATEN, DATETIME2N
-               Dim scala = If(tipo = DATETIME2N, r.ReadByte(), 0), n = r.ReadByte()
-               p.Tipo = TipoSql.DateTime
-               If n > 0 Then
-                  Dim b = r.ReadBytes(n), t(7) As Byte
-                  Array.Copy(b, t, n - 3)
-                  Dim giorni = b(n - 3) + 256 * b(n - 2) + 65536 * b(n - 1)
-                  p.Valore = New DateTime(1, 1, 1).AddDays(giorni).AddTicks(BitConverter.ToInt64(t, 0) * CLng(Math.Pow(10, 7 - scala)))
-               End If
-            Case NVARCHAR, NCHAR, BIGVARCHAR, BIGCHAR
+            Case NVARCHAR
                Dim max = r.ReadUInt16()
                r.ReadBytes(5)   ' collazione
                Dim b = LeggiVariabile(r, max)
                p.Tipo = TipoSql.NVarChar
-               If b IsNot Nothing Then p.Valore = If(tipo = NVARCHAR OrElse tipo = NCHAR, Encoding.Unicode, Encoding.Latin1).GetString(b)
+               If b IsNot Nothing Then p.Valore = Encoding.Unicode.GetString(b)
             Case BIGVARBINARY, BIGBINARY
                Dim max = r.ReadUInt16()
                p.Tipo = If(tipo = BIGBINARY AndAlso max = 8, TipoSql.Binary8, TipoSql.VarBinary)
