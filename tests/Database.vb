@@ -4,6 +4,7 @@
 Public Class Database
    Implements IDisposable
 
+   Private ReadOnly _Motore As New SqlServerStub.Motore
    Private ReadOnly _Server As SqlServerStub.Server
    Public ReadOnly DBParams As MSSqlServer.DBParams
 
@@ -20,14 +21,14 @@ Public Class Database
    End Function
 
    Sub New()
-      Dim Motore As New SqlServerStub.Motore
-      Motore.EseguiFile(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql"))
-      _Server = New SqlServerStub.Server(Motore, 0)
+      _Motore.EseguiFile(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql"))
+      _Server = New SqlServerStub.Server(_Motore, 0)
       _Server.Avvia()
       DBParams = New MSSqlServer.DBParams("127.0.0.1," & _Server.Porta, "Test", "sa", "sa")
    End Sub
 
    Public Sub Dispose() Implements IDisposable.Dispose
       _Server.Ferma()
+      _Motore.Dispose()
    End Sub
 End Class
