@@ -187,9 +187,20 @@ Public Class Configurazioni : Implements IDisposable
                                         TableField_Codice, Codice)
       ' The database is written before the cache. If ExecuteNonQuery throws, the in-memory row
       ' keeps its old values and the two stay in step.
-      _MSSQLServer.ExecuteNonQuery(cmd, _DBConn, 30)
+      ' A setting with no row yet is inserted, so the value is saved either way.
+      If _MSSQLServer.ExecuteNonQuery(cmd, _DBConn, 30) = 0 Then
+         Using SqlCmd As New SqlClient.SqlCommand(String.Format("INSERT INTO {0} ({1}, {2}, {3}, {4}) VALUES (@CodTipo, @Codice, @Valore, @ValoreNum)", _
+                                                                TableName, TableField_CodTipo, TableField_Codice, TableField_Valore, TableField_ValoreNum), _DBConn)
+            SqlCmd.Parameters.AddWithValue("@CodTipo", CInt(CodTipo))
+            SqlCmd.Parameters.AddWithValue("@Codice", Codice)
+            SqlCmd.Parameters.AddWithValue("@Valore", If(Valore, String.Empty))
+            SqlCmd.Parameters.AddWithValue("@ValoreNum", ValoreNum)
+            SqlCmd.ExecuteNonQuery()
+         End Using
+      End If
       'UPDATE LOCAL DATATABLE
       Dim dtRow As DataRow = _dtConfigurazioni.Rows.Find(New Object() {CodTipo.ToString("D"), Codice})
+      If dtRow Is Nothing Then dtRow = _dtConfigurazioni.Rows.Add(CodTipo.ToString("D"), Codice)
       dtRow.BeginEdit()
       dtRow(TableField_Valore) = Valore
       dtRow(TableField_ValoreNum) = ValoreNum
@@ -218,7 +229,13 @@ Public Class Configurazioni : Implements IDisposable
                                               TableField_ValoreBinary, TableField_ValoreBinary)}
       ' Only these five columns are cached. Descrizione, DescrEstesa and TimeStampCol are never
       ' loaded, so reading them from _dtConfigurazioni would fail.
-      _dtConfigurazioni = ItemList(Fields, Nothing, Nothing)
+      ' If the load fails, the connection is closed here, since no caller gets an instance to dispose.
+      Try
+         _dtConfigurazioni = ItemList(Fields, Nothing, Nothing)
+      Catch
+         _DBConn.Dispose()
+         Throw
+      End Try
    End Sub
 
    Public Const TableName As String = "Configurazioni"

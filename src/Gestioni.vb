@@ -63,7 +63,13 @@ Public Class Gestioni
       _DBConn = SQLSrv.OpenDBConn(DBParams)
       Dim cplCodAbilitazione As String = String.Format("CAST(CAST(DECRYPTBYPASSPHRASE(CAST({0} AS VARCHAR(MAX)), {1}) AS VARCHAR(1)) AS BIT) AS {2}", TableField_Codice, TableField_CodAbilitazione, TableField_CodAbilitazioneEncoded)
       Dim Cmd As String = String.Format("SELECT {0}, {1} FROM {2}", TableField_Codice, cplCodAbilitazione, TableName)
-      _dtAbilitazioniGestioni = SQLSrv.GetHashTable(Cmd, TableField_Codice, TableField_CodAbilitazioneEncoded, _DBConn)
+      ' If the load fails, the connection is closed here, since no caller gets an instance to dispose.
+      Try
+         _dtAbilitazioniGestioni = SQLSrv.GetHashTable(Cmd, TableField_Codice, TableField_CodAbilitazioneEncoded, _DBConn)
+      Catch
+         _DBConn.Dispose()
+         Throw
+      End Try
       SQLSrv = Nothing
    End Sub
 #End Region

@@ -52,6 +52,7 @@ Public Class ConfigurazioniTests
          Conf.UpdStr(Configurazioni.TipoConf.Generiche, 3, " nuovo's ")
          Conf.UpdBool(Configurazioni.TipoConf.Fidelity, 2, True)
          Conf.UpdItem(Configurazioni.TipoConf.Offerte, 2, "PRE", 9)
+         Conf.UpdNum(Configurazioni.TipoConf.PortaleWEB, 2, 4)
          For Each Copia As Configurazioni In {Conf, New Configurazioni(Db.DBParams)}
             Assert.Equal(587, Copia.GetValInt32(Configurazioni.TipoConf.Generiche, 4))
             Assert.Equal("nuovo's", Copia.GetValString(Configurazioni.TipoConf.Generiche, 3))
@@ -60,6 +61,7 @@ Public Class ConfigurazioniTests
             Assert.Equal("", Copia.GetValString(Configurazioni.TipoConf.Fidelity, 2))
             Assert.Equal("PRE", Copia.GetValString(Configurazioni.TipoConf.Offerte, 2))
             Assert.Equal(9L, Copia.GetValInt64(Configurazioni.TipoConf.Offerte, 2))
+            Assert.Equal(4, Copia.GetValInt32(Configurazioni.TipoConf.PortaleWEB, 2))
          Next
       End Using
    End Sub
