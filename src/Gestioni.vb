@@ -22,7 +22,7 @@ Public Class Gestioni
    End Sub
 
    Function GetCodAbilitazione(ByVal Codice As Base.Enumerati.Gestioni) As Boolean
-      Dim AutCode As Object = _dtAbilitazioniGestioni(CInt(Codice))
+      Dim AutCode As Object = _htAbilitazioniGestioni(CInt(Codice))
       Return (Not AutCode Is Nothing) AndAlso Not IsDBNull(AutCode) AndAlso CBool(AutCode)
    End Function
 
@@ -38,7 +38,7 @@ Public Class Gestioni
    Public Const TableField_Ordinamento As String = "Ordinamento"
 
 #Region "Abilitazioni"
-   Private ReadOnly _dtAbilitazioniGestioni As Hashtable = Nothing
+   Private ReadOnly _htAbilitazioniGestioni As Hashtable = Nothing
 #End Region
 
 #Region "Exported"
@@ -63,9 +63,9 @@ Public Class Gestioni
       _DBConn = SQLSrv.OpenDBConn(DBParams)
       Dim cplCodAbilitazione As String = String.Format("CAST(CAST(DECRYPTBYPASSPHRASE(CAST({0} AS VARCHAR(MAX)), {1}) AS VARCHAR(1)) AS BIT) AS {2}", TableField_Codice, TableField_CodAbilitazione, TableField_CodAbilitazioneEncoded)
       Dim Cmd As String = String.Format("SELECT {0}, {1} FROM {2}", TableField_Codice, cplCodAbilitazione, TableName)
-      ' If the load fails, the connection is closed here, since no caller gets an instance to dispose.
+      ' Se il caricamento fallisce, la connessione viene chiusa qui: nessun chiamante riceve l'istanza da chiudere.
       Try
-         _dtAbilitazioniGestioni = SQLSrv.GetHashTable(Cmd, TableField_Codice, TableField_CodAbilitazioneEncoded, _DBConn)
+         _htAbilitazioniGestioni = SQLSrv.GetHashTable(Cmd, TableField_Codice, TableField_CodAbilitazioneEncoded, _DBConn)
       Catch
          _DBConn.Dispose()
          Throw
