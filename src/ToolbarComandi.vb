@@ -117,7 +117,7 @@ Public Class ToolbarComandi
       'TimeStampCol per insert mettere in fondo perchè il campo è unsettable
       Dim SPDef As New SqlDBStoredProc("uspInsTPPosToolbarComando", "@TimeStampCol", "@IDComando")
       SPDef.ParamNames = New String() {"@Comando", "@Parametri", "@StileEsecuzione", "@TempoAttesa", "@Posizione", "@Descrizione",
-                                      "@ToolTip", "@Icona", "@FLAttivo", "@FLAttendiTermine", TableField_FLOnlyAdmin, "@WaitMsg", "@TimeStampCol", "@IDComando"}
+                                      "@ToolTip", "@Icona", "@FLAttivo", "@FLAttendiTermine", "@FLOnlyAdmin", "@WaitMsg", "@TimeStampCol", "@IDComando"}
       SPDef.ParamValues = New Object() {Item.Casuale, Item.Parametri, Item.StileEsecuzione.ToString("D"), Item.TempoAttesa,
                                         Item.Posizione, Item.Descrizione, Item.ToolTip, Item.Icona, Item.FLAttivo,
                                         Item.FLAttendiTermine, Item.FLOnlyAdmin, Item.WaitMsg, Nothing, -1}
@@ -136,7 +136,7 @@ Public Class ToolbarComandi
       'TimeStampCol per update mettere in fondo perchè il campo è unsettable
       Dim SPDef As New SqlDBStoredProc("uspUpdTPPosToolbarComando", "@TimeStampCol")
       SPDef.ParamNames = New String() {"@IDComando", "@Comando", "@Parametri", "@StileEsecuzione", "@TempoAttesa", "@Posizione", "@Descrizione",
-                                      "@ToolTip", "@Icona", "@FLAttivo", "@FLAttendiTermine", TableField_FLOnlyAdmin, "@WaitMsg", "@OriginalTimeStampCol", "@TimeStampCol"}
+                                      "@ToolTip", "@Icona", "@FLAttivo", "@FLAttendiTermine", "@FLOnlyAdmin", "@WaitMsg", "@OriginalTimeStampCol", "@TimeStampCol"}
       SPDef.ParamValues = New Object() {Item.ID, Item.Casuale, Item.Parametri, Item.StileEsecuzione.ToString("D"), Item.TempoAttesa,
                                         Item.Posizione, Item.Descrizione, Item.ToolTip, Item.Icona, Item.FLAttivo,
                                         Item.FLAttendiTermine, Item.FLOnlyAdmin, Item.WaitMsg, Item.TimeStamp, Nothing}
